@@ -29,7 +29,7 @@ Public Class JobsTests
     Public Sub AnnouncesTheChosenVersionAndRefusesOthers()
         Dim names = {"Exchange2007_SP1", "Exchange2010", "Exchange2010_SP1", "Exchange2010_SP2", "Exchange2013"}
         For code = 0 To 4
-            Send(code.ToString(), "secret", "", "", "")
+            Assert.Equal("", Send(code.ToString(), "secret", "", "", ""))
             Assert.Single(server.Delivered())
             Assert.Equal("CreateItem " & names(code) & " CORP\alice", server.Logged())
         Next
@@ -66,9 +66,6 @@ Public Class JobsTests
         Assert.StartsWith("Error: ", Send("1", "secret", "", "", "Yes", Path.Combine(server.Work, "untrusting")))
         Assert.Empty(server.Delivered())
         Assert.Equal("", Send("1", "wrong", "", "", "yes"))
-        Assert.Equal("", Send("1", "secret", "", "", ""))
-        Assert.Single(server.Delivered())
-        server.Logged()
     End Sub
 
     <Fact>
