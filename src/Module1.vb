@@ -87,7 +87,7 @@ Module Module1
                 ' This callback is process-wide and must be set before Send makes the first
                 ' request. It accepts a certificate only when there are no policy errors.
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateCertificate
-                Console.Clear()
+                If Not Console.IsOutputRedirected Then Console.Clear()
 
 
                 Try
@@ -108,8 +108,11 @@ Module Module1
 
                             If IO.File.Exists(System.Environment.CurrentDirectory & "\" & AttachmentName) Then
                                 msg.Attachments.AddFileAttachment(System.Environment.CurrentDirectory & "\" & AttachmentName)
-                                msg.Send()
-                                IO.File.Delete(System.Environment.CurrentDirectory & "\" & AttachmentName)
+                                Try
+                                    msg.Send()
+                                Finally
+                                    IO.File.Delete(System.Environment.CurrentDirectory & "\" & AttachmentName)
+                                End Try
                             Else
                                 msg.Send()
                             End If

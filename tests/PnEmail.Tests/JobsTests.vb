@@ -48,6 +48,8 @@ Public Class JobsTests
         Assert.Contains(Convert.ToBase64String(bytes), mail)
         Assert.False(File.Exists(Path.Combine(server.Current, "report.bin")))
         server.Logged()
+        Assert.StartsWith("Error: ", Send("4", "wrong", source, "report.bin", "Yes"))
+        Assert.False(File.Exists(Path.Combine(server.Current, "report.bin")))
 
         Send("4", "secret", Path.Combine(server.Work, "missing.dat"), "missing.bin", "Yes")
         Assert.DoesNotContain("filename=", Assert.Single(server.Delivered()))
