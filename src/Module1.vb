@@ -17,14 +17,14 @@ Module Module1
     Sub Main()
 
 
-        Dim Args As Integer
+        Dim ArgIndex As Integer
 
 
-        ' Index 0 of GetCommandLineArgs is the program path, so Args starts at 0 to skip it and
+        ' Index 0 of GetCommandLineArgs is the program path, so ArgIndex starts at 0 to skip it and
         ' Case 1 takes the first real argument. With no arguments nothing runs.
         If (Environment.GetCommandLineArgs.Count <> 1) Then
             For Each Item As String In Environment.GetCommandLineArgs
-                Select Case Args
+                Select Case ArgIndex
                     Case 1
                         SmtpServer = Item
                     Case 2
@@ -48,7 +48,7 @@ Module Module1
                     Case 11
                         ThrowMsg = Item
                 End Select
-                Args = Args + 1
+                ArgIndex = ArgIndex + 1
             Next
 
 
